@@ -237,7 +237,7 @@ Public Class MainWindow
                 browserHistory.Push(currentPage)
                 currentPage = NavigationTarget
             End If
-            mainBrowser.NavigateToString(PageSearch.GetPagesWithSearchTerms(txtAddressBar.Text))
+            mainBrowser.NavigateToString(PageSearch.GetPagesWithSearchTerms(NavigationTarget))
         End Try
         tmrUpdateProgress.Enabled = True
     End Sub

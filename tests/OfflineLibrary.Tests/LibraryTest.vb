@@ -1,0 +1,80 @@
+Imports System.ComponentModel
+Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Threading
+Imports HtmlAgilityPack
+Imports Xunit
+
+' Settings and Pages hold the program's state in modules, so the tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Starts the stub library site once and points HTTP_PROXY at it, so that the program's own
+''' addresses reach it; gives each test an empty folder for the kept pages and the database.
+''' </summary>
+Public MustInherit Class LibraryTest
+    Implements IDisposable
+
+    ' Any host reaches the stub through the proxy.
+    Protected Shared ReadOnly Site As New Uri("http://library.example/")
+
+    Shared Sub New()
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Environment.SetEnvironmentVariable("HTTP_PROXY", "http://127.0.0.1:" & port & "/")
+        LibrarySite.Start(port)
+    End Sub
+
+    Public Sub New()
+        Settings.BrowseMode = 0
+        Settings.LocalFileLocation = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
+        Settings.SetOfflineDataDatabase()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(Settings.LocalFileLocation, True)
+    End Sub
+
+    ''' <summary>
+    ''' A worker whose DoWork is that of MainWindow.bgDownloader.
+    ''' </summary>
+    Protected Function NewDownloader() As BackgroundWorker
+        Dim downloader As New BackgroundWorker With {.WorkerSupportsCancellation = True}
+        AddHandler downloader.DoWork, Sub(sender, e)
+                                          Dim nextUrl As Uri = Nothing
+                                          Do Until (e.Cancel OrElse Not Pages.DownloadQueue.TryDequeue(nextUrl))
+                                              Pages.GetLinkedPages(nextUrl, Settings.LocalFileLocation)
+                                          Loop
+                                      End Sub
+        AddHandler downloader.RunWorkerCompleted, Sub(sender, e) Assert.Null(e.Error)
+        Return downloader
+    End Function
+
+    Protected Sub WaitFor(downloader As BackgroundWorker)
+        Dim waited As Stopwatch = Stopwatch.StartNew()
+        Do While downloader.IsBusy AndAlso waited.Elapsed.TotalSeconds < 30
+            Thread.Sleep(20)
+        Loop
+        Assert.False(downloader.IsBusy)
+    End Sub
+
+    ''' <summary>
+    ''' The page as GetPage gives it offline: the kept copy, or an empty document.
+    ''' </summary>
+    Protected Function GetKeptPage(address As String) As HtmlDocument
+        Dim mode As Integer = Settings.BrowseMode
+        Settings.BrowseMode = 1
+        Try
+            Return Pages.GetPage(New Uri(Site, address), Settings.LocalFileLocation, NewDownloader())
+        Finally
+            Settings.BrowseMode = mode
+        End Try
+    End Function
+
+    Protected Function IsKept(address As String) As Boolean
+        Return GetKeptPage(address).DocumentNode.ChildNodes.Count > 0
+    End Function
+End Class
