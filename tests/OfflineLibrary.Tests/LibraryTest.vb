@@ -32,6 +32,8 @@ Public MustInherit Class LibraryTest
         Settings.BrowseMode = 0
         Settings.LocalFileLocation = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Settings.SetOfflineDataDatabase()
+        ' As the progress timer of MainWindow does once the work is done.
+        Pages.PagesDownloaded.Clear()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
