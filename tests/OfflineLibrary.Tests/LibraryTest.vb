@@ -18,6 +18,8 @@ Public MustInherit Class LibraryTest
 
     ' Any host reaches the stub through the proxy.
     Protected Shared ReadOnly Site As New Uri("http://library.example/")
+    Private downloadError As Exception
+    Private ReadOnly downloadDone As New ManualResetEventSlim
 
     Shared Sub New()
         Dim probe As New TcpListener(IPAddress.Loopback, 0)
@@ -41,7 +43,7 @@ Public MustInherit Class LibraryTest
     End Sub
 
     ''' <summary>
-    ''' A worker whose DoWork is that of MainWindow.bgDownloader.
+    ''' A worker whose DoWork is that of MainWindow.bgDownloader; a test starts one at most.
     ''' </summary>
     Protected Function NewDownloader() As BackgroundWorker
         Dim downloader As New BackgroundWorker With {.WorkerSupportsCancellation = True}
@@ -51,16 +53,19 @@ Public MustInherit Class LibraryTest
                                               Pages.GetLinkedPages(nextUrl, Settings.LocalFileLocation)
                                           Loop
                                       End Sub
-        AddHandler downloader.RunWorkerCompleted, Sub(sender, e) Assert.Null(e.Error)
+        AddHandler downloader.RunWorkerCompleted, Sub(sender, e)
+                                                      downloadError = e.Error
+                                                      downloadDone.Set()
+                                                  End Sub
         Return downloader
     End Function
 
-    Protected Sub WaitFor(downloader As BackgroundWorker)
-        Dim waited As Stopwatch = Stopwatch.StartNew()
-        Do While downloader.IsBusy AndAlso waited.Elapsed.TotalSeconds < 30
-            Thread.Sleep(20)
-        Loop
-        Assert.False(downloader.IsBusy)
+    ''' <summary>
+    ''' Waits for the worker of NewDownloader, which GetPage starts online.
+    ''' </summary>
+    Protected Sub WaitForDownloader()
+        Assert.True(downloadDone.Wait(TimeSpan.FromSeconds(30)))
+        Assert.Null(downloadError)
     End Sub
 
     ''' <summary>
@@ -70,7 +75,7 @@ Public MustInherit Class LibraryTest
         Dim mode As Integer = Settings.BrowseMode
         Settings.BrowseMode = 1
         Try
-            Return Pages.GetPage(New Uri(Site, address), Settings.LocalFileLocation, NewDownloader())
+            Return Pages.GetPage(New Uri(Site, address), Settings.LocalFileLocation, New BackgroundWorker)
         Finally
             Settings.BrowseMode = mode
         End Try

@@ -7,7 +7,7 @@ Public Class PagesTests
     Private Function OpenOnline(address As String) As HtmlDocument
         Dim downloader = NewDownloader()
         Dim page As HtmlDocument = Pages.GetPage(New Uri(Site, address), Settings.LocalFileLocation, downloader)
-        WaitFor(downloader)
+        WaitForDownloader()
         Return page
     End Function
 
@@ -52,7 +52,7 @@ Public Class PagesTests
         ' As MainWindow.bgDownloadAll_DoWork.
         Dim downloader = NewDownloader()
         Pages.GetNestedLinkedPages(Pages.GetPage(New Uri(Site, "en/"), Settings.LocalFileLocation, downloader), Settings.LocalFileLocation, downloader, 0)
-        WaitFor(downloader)
+        WaitForDownloader()
 
         Assert.True(IsKept("en/wol/d/r1/lp-e/1003"))
         Assert.False(IsKept("es/wol/d/r4/lp-s/1002"))
