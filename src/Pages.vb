@@ -128,7 +128,7 @@ Module Pages
     ''' <summary>
     ''' The first segment of the path, so "/en/wol/d/1" gives "en".
     ''' </summary>
-    Function GetLanguageCode(URL As Uri) As String
+    Private Function GetLanguageCode(URL As Uri) As String
         Return URL.AbsolutePath.Split("/"c).ElementAtOrDefault(1)
     End Function
 
