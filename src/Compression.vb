@@ -73,7 +73,7 @@ Module Compression
             Dim buffer(dataLength - 1) As Byte
             memoryStream.Position = 0
             Using gzipStream As New GZipStream(memoryStream, CompressionMode.Decompress)
-                gzipStream.Read(buffer, 0, buffer.Length)
+                gzipStream.ReadExactly(buffer, 0, buffer.Length)
             End Using
 
             Return Encoding.UTF8.GetString(buffer)

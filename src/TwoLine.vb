@@ -128,7 +128,7 @@ Public Class TwoLine
             Dim output = New StringBuilder
             ' Disposing the writer closes the tool's stdin, which signals end of input. This must
             ' happen before ReadToEnd, or the read would wait on a tool still expecting input.
-            Using wr = New StreamWriter(P.StandardInput.BaseStream, Encoding.UTF8) With {.AutoFlush = True}
+            Using wr = New StreamWriter(P.StandardInput.BaseStream, New UTF8Encoding(False)) With {.AutoFlush = True}
                 wr.WriteLine(ChineseText.Value)
             End Using
 

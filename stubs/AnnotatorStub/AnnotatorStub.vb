@@ -9,8 +9,8 @@ Imports System.Text
 Module AnnotatorStub
     Sub Main()
         Dim programName As String = Path.GetFileNameWithoutExtension(Environment.ProcessPath)
-        ' The reader drops a byte order mark at the start.
-        Dim text As String = New StreamReader(Console.OpenStandardInput(), Encoding.UTF8).ReadToEnd()
+        ' Plain UTF-8, as the annotators read it: a byte order mark is read as a character.
+        Dim text As String = New StreamReader(Console.OpenStandardInput(), New UTF8Encoding(False), False).ReadToEnd()
 
         Dim output As New StringBuilder
         For Each character As Rune In text.EnumerateRunes()
