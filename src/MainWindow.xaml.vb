@@ -120,6 +120,7 @@ Public Class MainWindow
     End Sub
 
     Private Sub cmboLanguages_SelectionChanged(sender As System.Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles cmboLanguages.SelectionChanged
+        If cmboLanguages.SelectedValue Is Nothing Then Exit Sub
         Dim UrlToGo = New Uri(baseURL, cmboLanguages.SelectedValue.ToString & "/")
 
         NavigateTo(UrlToGo, True)
@@ -167,7 +168,7 @@ Public Class MainWindow
         Dim nextUrl As Uri = Nothing
         ' Drains the shared queue until it is empty. Each dequeued URL is handed to
         ' GetLinkedPages.
-        Do Until (e.Cancel OrElse Not DownloadQueue.TryDequeue(nextUrl))
+        Do Until (bgDownloader.CancellationPending OrElse Not DownloadQueue.TryDequeue(nextUrl))
             Pages.GetLinkedPages(nextUrl, Settings.LocalFileLocation)
         Loop
     End Sub
@@ -199,9 +200,9 @@ Public Class MainWindow
         Dim fixedURL As Uri = FixNavigationURL(URL)
 
         ' The previous page is pushed before currentPage is replaced, so Back returns to it.
-        If IncludeInHistory Then browserHistory.Push(currentPage)
-        ' The fragment is appended again because the rebased URL no longer carries it.
-        txtAddressBar.Text = fixedURL.AbsoluteUri & URL.Fragment
+        If IncludeInHistory AndAlso currentPage IsNot Nothing Then browserHistory.Push(currentPage)
+        ' The fragment is taken from URL because the rebased URL no longer carries it.
+        txtAddressBar.Text = fixedURL.GetLeftPart(UriPartial.Query) & URL.Fragment
 
         currentPage = txtAddressBar.Text
 
@@ -234,7 +235,7 @@ Public Class MainWindow
             NavigateTo(x, IncludeInHistory)
         Catch ex As Exception
             If IncludeInHistory Then
-                browserHistory.Push(currentPage)
+                If currentPage IsNot Nothing Then browserHistory.Push(currentPage)
                 currentPage = NavigationTarget
             End If
             mainBrowser.NavigateToString(PageSearch.GetPagesWithSearchTerms(NavigationTarget))
@@ -280,13 +281,13 @@ Public Class MainWindow
     End Sub
 
     Private Sub btnBack_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnBack.Click
-        NavigateTo((browserHistory.Pop), False)
+        If browserHistory.Count > 0 Then NavigateTo((browserHistory.Pop), False)
     End Sub
 
 
     Private Sub btnDownloadAll_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnDownloadAll.Click
         ' RunWorkerAsync throws on a busy worker, so a second click while downloading is ignored.
-        If Not bgDownloadAll.IsBusy Then bgDownloadAll.RunWorkerAsync(New Uri(baseURL, cmboLanguages.SelectedValue.ToString & "/"))
+        If Not bgDownloadAll.IsBusy AndAlso cmboLanguages.SelectedValue IsNot Nothing Then bgDownloadAll.RunWorkerAsync(New Uri(baseURL, cmboLanguages.SelectedValue.ToString & "/"))
         tmrUpdateProgress.Enabled = True
 
     End Sub

@@ -49,7 +49,7 @@ Public MustInherit Class LibraryTest
         Dim downloader As New BackgroundWorker With {.WorkerSupportsCancellation = True}
         AddHandler downloader.DoWork, Sub(sender, e)
                                           Dim nextUrl As Uri = Nothing
-                                          Do Until (e.Cancel OrElse Not Pages.DownloadQueue.TryDequeue(nextUrl))
+                                          Do Until (downloader.CancellationPending OrElse Not Pages.DownloadQueue.TryDequeue(nextUrl))
                                               Pages.GetLinkedPages(nextUrl, Settings.LocalFileLocation)
                                           Loop
                                       End Sub
