@@ -83,7 +83,7 @@ Public Class TwoLine
 
     Public Function AddTwoLine(ByVal textPage As String) As String
         If Not Me.Romanization = RomanizationType.None Then
-            If textPage.Contains(" lang=""zh-Hans""") OrElse textPage.Contains(" lang=’zh-Hans’") Then
+            If textPage.Contains(" lang=""zh-Hans""") OrElse textPage.Contains(" lang='zh-Hans'") Then
 
 
                 ' Lookarounds keep the tag brackets out of each match, so replacement swaps only
@@ -124,6 +124,8 @@ Public Class TwoLine
         Using P = New Process
             P.StartInfo = Me.startInfo
             P.Start()
+            ' Stderr is read in the background so the tool never blocks on a full pipe.
+            P.BeginErrorReadLine()
 
             Dim output = New StringBuilder
             ' Disposing the writer closes the tool's stdin, which signals end of input. This must
