@@ -51,11 +51,11 @@ Module Compression
         memoryStream.Position = 0
 
         Dim outputStream As New MemoryStream()
-        Dim compressedData(memoryStream.Length) As Byte
+        Dim compressedData(memoryStream.Length - 1) As Byte
 
         memoryStream.Read(compressedData, 0, compressedData.Length)
 
-        Dim gzBuffer(compressedData.Length + 4) As Byte
+        Dim gzBuffer(compressedData.Length + 3) As Byte
         System.Buffer.BlockCopy(compressedData, 0, gzBuffer, 4, compressedData.Length)
         ' The length prefix goes into bytes 0 to 3, ahead of the data copied at offset 4.
         System.Buffer.BlockCopy(BitConverter.GetBytes(raw.Length), 0, gzBuffer, 0, 4)
