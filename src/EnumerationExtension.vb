@@ -10,11 +10,11 @@ Public Class EnumerationExtension
     Inherits System.Windows.Markup.MarkupExtension
     Private _enumType As Type
 
-    Public Sub New(ByVal enumType__1 As Type)
-        If enumType__1 Is Nothing Then
+    Public Sub New(ByVal enumType As Type)
+        If enumType Is Nothing Then
             Throw New ArgumentNullException("enumType")
         End If
-        Me.EnumType = enumType__1
+        Me.EnumType = enumType
     End Sub
 
     Public Property EnumType() As Type
@@ -27,9 +27,9 @@ Public Class EnumerationExtension
             End If
 
             ' The check runs on the underlying type, so a Nullable enum type passes it.
-            Dim enumType__1 As Type = If(Nullable.GetUnderlyingType(value), value)
+            Dim underlyingType As Type = If(Nullable.GetUnderlyingType(value), value)
 
-            If Not enumType__1.IsEnum Then
+            If Not underlyingType.IsEnum Then
                 Throw New ArgumentException("Type must be an Enum.")
             End If
 
