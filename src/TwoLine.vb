@@ -94,7 +94,7 @@ Public Class TwoLine
                 ' Segments made only of the ASCII range '0'-'z', punctuation or whitespace are
                 ' skipped. That avoids starting a process for them.
                 Dim ignoreRegex = New Regex("^[0-z:;%',""=+?/().*{}&\-\.\s]+$")
-                Parallel.ForEach(allMatches.Cast(Of Match), Sub(currentElement)
+                Parallel.ForEach(allMatches, Sub(currentElement)
                                                                 ' Check-then-add is not atomic. Two threads can both
                                                                 ' run the annotator for the same text, and TryAdd
                                                                 ' keeps whichever result arrives first.
@@ -114,10 +114,7 @@ Public Class TwoLine
     End Function
 
     Private Function GetAllTextSegments(ByVal textPage As String, ByVal phrasesRegex As Regex) As MatchCollection
-        Dim allMatches = phrasesRegex.Matches(textPage)
-
-
-        Return allMatches
+        Return phrasesRegex.Matches(textPage)
     End Function
 
     Private Function GetSecondLine(ByVal ChineseText As Match) As String
@@ -127,7 +124,6 @@ Public Class TwoLine
             ' Stderr is read in the background so the tool never blocks on a full pipe.
             P.BeginErrorReadLine()
 
-            Dim output = New StringBuilder
             ' Disposing the writer closes the tool's stdin, which signals end of input. This must
             ' happen before ReadToEnd, or the read would wait on a tool still expecting input.
             Using wr = New StreamWriter(P.StandardInput.BaseStream, New UTF8Encoding(False)) With {.AutoFlush = True}
@@ -135,8 +131,7 @@ Public Class TwoLine
             End Using
 
             Using sr = P.StandardOutput
-                Dim line = sr.ReadToEnd()
-                Return line
+                Return sr.ReadToEnd()
             End Using
         End Using
     End Function
