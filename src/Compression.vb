@@ -43,14 +43,12 @@ Module Compression
     Public Function Compress(ByVal text As String) As String
         Dim raw() As Byte = Encoding.UTF8.GetBytes(text)
         Dim memoryStream As New MemoryStream()
-        Using gzipStream As New GZipStream(memoryStream,
-        System.IO.Compression.CompressionMode.Compress, True)
+        Using gzipStream As New GZipStream(memoryStream, CompressionMode.Compress, True)
             gzipStream.Write(raw, 0, raw.Length)
         End Using
         ' Rewind so the compressed bytes are read back from the start.
         memoryStream.Position = 0
 
-        Dim outputStream As New MemoryStream()
         Dim compressedData(memoryStream.Length - 1) As Byte
 
         memoryStream.Read(compressedData, 0, compressedData.Length)
