@@ -1,7 +1,3 @@
-Imports match = System.Text.RegularExpressions
-
-Imports System.Reflection
-
 Module Helpers
     Public Function GetEnum(Of T)() As IEnumerable(Of Object)
         Dim type = GetType(T)
@@ -10,7 +6,7 @@ Module Helpers
 
         ' Names and values are paired by index and then sorted by name, so callers see
         ' alphabetical order.
-        Return Enumerable.OrderBy(Enumerable.Select(Enumerable.Range(0, names.Length), Function(i) New With {Key .Name = names(i), Key .Value = values.GetValue(i)}), Function(pair) pair.Name)
+        Return Enumerable.Range(0, names.Length).Select(Function(i) New With {Key .Name = names(i), Key .Value = values.GetValue(i)}).OrderBy(Function(pair) pair.Name)
     End Function
 
     Public Sub AddOnUI(Of T)(collection As ICollection(Of T), item As T)
