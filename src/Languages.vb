@@ -60,9 +60,9 @@ Module Languages
         Dim liList As HtmlAgilityPack.HtmlNodeCollection = doc.DocumentNode.SelectSingleNode("//ul[@class='librarySelection']").SelectNodes("li[@data-lang]")
 
         For Each li As HtmlAgilityPack.HtmlNode In liList
-            Dim a As String = li.SelectSingleNode("a").GetAttributeValue("href", "")
+            Dim href As String = li.SelectSingleNode("a").GetAttributeValue("href", "")
             ' The code is the second segment of the href, so "/en/wol/..." gives "en".
-            Dim lang As String = a.Split("/"c)(1)
+            Dim lang As String = href.Split("/"c)(1)
             ' The library name is the text of the first nested li with class library.
             Dim [lib] As String = li.SelectSingleNode("descendant::li[@class='library']").InnerText
             list.Add(New KeyValuePair(Of String, String)(lang, [lib]))

@@ -121,9 +121,7 @@ Public Class MainWindow
 
     Private Sub cmboLanguages_SelectionChanged(sender As System.Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles cmboLanguages.SelectionChanged
         If cmboLanguages.SelectedValue Is Nothing Then Exit Sub
-        Dim UrlToGo = New Uri(baseURL, cmboLanguages.SelectedValue.ToString & "/")
-
-        NavigateTo(UrlToGo, True)
+        NavigateTo(New Uri(baseURL, cmboLanguages.SelectedValue.ToString & "/"), True)
     End Sub
 
     ' when we finish loading jump to the location the user clicked on
@@ -230,9 +228,7 @@ Public Class MainWindow
     ' used directly from the user input box
     Private Sub NavigateTo(NavigationTarget As String, IncludeInHistory As Boolean)
         Try
-            Dim x As Uri = New Uri(NavigationTarget)
-
-            NavigateTo(x, IncludeInHistory)
+            NavigateTo(New Uri(NavigationTarget), IncludeInHistory)
         Catch ex As Exception
             If IncludeInHistory Then
                 If currentPage IsNot Nothing Then browserHistory.Push(currentPage)
@@ -281,7 +277,7 @@ Public Class MainWindow
     End Sub
 
     Private Sub btnBack_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnBack.Click
-        If browserHistory.Count > 0 Then NavigateTo((browserHistory.Pop), False)
+        If browserHistory.Count > 0 Then NavigateTo(browserHistory.Pop, False)
     End Sub
 
 
