@@ -37,8 +37,15 @@ Public Class EnumerationExtension
         End Set
     End Property
 
+    ' The enum itself, also when EnumType is a Nullable of it.
+    Private ReadOnly Property UnderlyingEnumType As Type
+        Get
+            Return If(Nullable.GetUnderlyingType(EnumType), EnumType)
+        End Get
+    End Property
+
     Public Overrides Function ProvideValue(ByVal serviceProvider As IServiceProvider) As Object
-        Dim enumValues As Array = [Enum].GetValues(If(Nullable.GetUnderlyingType(EnumType), EnumType))
+        Dim enumValues As Array = [Enum].GetValues(UnderlyingEnumType)
 
         ' Members follow Enum.GetValues order, which sorts by underlying value and not by
         ' declaration.
@@ -51,7 +58,7 @@ Public Class EnumerationExtension
     ''' value's name when the attribute is absent.
     ''' </summary>
     Private Function GetDescription(ByVal enumValue As Object) As String
-        Dim descriptionAttribute As DescriptionAttribute = TryCast(If(Nullable.GetUnderlyingType(EnumType), EnumType).GetField(enumValue.ToString()).GetCustomAttributes(GetType(DescriptionAttribute), False).FirstOrDefault(), DescriptionAttribute)
+        Dim descriptionAttribute As DescriptionAttribute = TryCast(UnderlyingEnumType.GetField(enumValue.ToString()).GetCustomAttributes(GetType(DescriptionAttribute), False).FirstOrDefault(), DescriptionAttribute)
         Return If(descriptionAttribute IsNot Nothing, descriptionAttribute.Description, enumValue.ToString())
     End Function
 
